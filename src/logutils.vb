@@ -36,7 +36,8 @@ Public Module LogUtils
     End Sub
 
     ''' <summary>
-    ''' Creates the folder on each call, so logging works even if Initialize was never run.
+    ''' Appends one timestamped message line and one memory line. Creates the folder on each
+    ''' call, so logging works even if Initialize was never run.
     ''' </summary>
     Public Sub Log(msg As String)
         Try
@@ -46,6 +47,14 @@ Public Module LogUtils
             End If
 
             File.AppendAllText(logFile, DateTime.Now.ToString("s") & " " & msg & Environment.NewLine)
+
+            ' Snapshot memoria fisica e commit (in MB, 1 decimale)
+            Dim proc = System.Diagnostics.Process.GetCurrentProcess()
+            ' Bytes to MB as a Double. For example, 52428800 / 1048576 = 50.0, which prints as
+            ' "50.0".
+            Dim wsMB = proc.WorkingSet64 / (1024 * 1024)
+            Dim privMB = proc.PrivateMemorySize64 / (1024 * 1024)
+            File.AppendAllText(logFile, DateTime.Now.ToString("s") & $" [MEM] WorkingSet={wsMB.ToString("0.0")}MB  Private={privMB.ToString("0.0")}MB" & Environment.NewLine)
             ' Trimming after each append keeps the file bounded.
             TrimLog()
         Catch ex As Exception
