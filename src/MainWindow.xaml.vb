@@ -62,6 +62,7 @@ Partial Public Class MainWindow
         Try
             ' A failed binding is only logged and startup continues.
             Me.CommandBindings.Add(New CommandBinding(OpenMenuCommand, AddressOf OpenMenu_Executed))
+            Me.InputBindings.Add(New KeyBinding(OpenMenuCommand, Key.F1, ModifierKeys.Alt))
         Catch ex As Exception
             LogUtils.Log(String.Format(Strings.GetString("LogErrInContext"), "MainWindow") & ex.ToString())
         End Try
