@@ -6,12 +6,13 @@ Imports System.Reflection
 
 Module FileAssociations
     ''' <summary>
-    ''' Returns False when the assembly has no file location, so nothing is registered with an empty
-    ''' command path.
+    ''' Registers the running executable (on .NET 8 the assembly's Location is the .dll, which the
+    ''' shell cannot start). Returns False when there is no such path, so nothing is registered
+    ''' with an empty command path.
     ''' </summary>
     Public Function EnsureFileAssociations() As Boolean
         Try
-            Dim exePath As String = Assembly.GetExecutingAssembly().Location
+            Dim exePath As String = Environment.ProcessPath
             If String.IsNullOrEmpty(exePath) Then Return False
 
             ' A failed Strings.Init is only logged, and registration still goes ahead.
