@@ -2,7 +2,6 @@ Option Strict On
 Option Explicit On
 
 Imports Microsoft.Win32
-Imports System.Reflection
 
 Module FileAssociations
     ''' <summary>
