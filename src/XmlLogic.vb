@@ -40,7 +40,7 @@ Public Module XmlLogic
 
         Dim html As String
         Using sw As New StringWriter()
-            Dim settings As New XmlWriterSettings()
+            Dim settings As XmlWriterSettings = xslt.OutputSettings.Clone()
             settings.Indent = False
             settings.OmitXmlDeclaration = True
             Using writer As XmlWriter = XmlWriter.Create(sw, settings)

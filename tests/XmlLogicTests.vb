@@ -1,5 +1,9 @@
+Imports System.Collections.Concurrent
 Imports System.Globalization
 Imports System.IO
+Imports System.Reflection
+Imports System.Xml
+Imports System.Xml.Xsl
 
 Public Class XmlLogicTests
     Private Shared ReadOnly SampleInvoice As String = Path.Combine(AppContext.BaseDirectory, "data", "invoice.xml")
@@ -86,6 +90,21 @@ Public Class XmlLogicTests
         Finally
             CultureInfo.CurrentCulture = saved
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub TransformXmlToHtml_WritesEmptyElementsAsTheSheetsHtmlOutputDoes()
+        ' GetXsl loads the sheets through WPF, which does not run here, so the compiled sheet is
+        ' put into its cache under a name of its own.
+        Dim xslt As New XslCompiledTransform()
+        xslt.Load(XmlReader.Create(New StringReader(
+            "<xsl:stylesheet version='1.0' xmlns:xsl='http://www.w3.org/1999/XSL/Transform'><xsl:output method='html'/><xsl:template match='/'>" &
+            "<html><head></head><body><div id='x'></div><script src='a.js'></script></body></html></xsl:template></xsl:stylesheet>")))
+        Dim cache = CType(GetType(XmlLogic).GetField("_xslCache", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), ConcurrentDictionary(Of String, XslCompiledTransform))
+        cache("empty-elements.xsl") = xslt
+
+        Dim html = XmlLogic.TransformXmlToHtml(SampleInvoice, "empty-elements.xsl")
+        Assert.Contains("<div id=""x""></div><script src=""a.js""></script>", html)
     End Sub
 
     <Fact>
