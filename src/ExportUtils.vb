@@ -41,7 +41,7 @@ Public Module ExportUtils
             ' The page rules and body style go into the head if there is one, otherwise just
             ' before the body tag, otherwise at the very start.
             If htmlToRender.ToLowerInvariant().Contains("</head>") Then
-                htmlToRender = htmlToRender.Replace("</head>", cssContent & bodyStyle & "</head>")
+                htmlToRender = htmlToRender.Insert(htmlToRender.ToLowerInvariant().IndexOf("</head>"), cssContent & bodyStyle)
             ElseIf htmlToRender.ToLowerInvariant().Contains("<body") Then
                 htmlToRender = htmlToRender.Insert(htmlToRender.ToLowerInvariant().IndexOf("<body"), cssContent & bodyStyle)
             Else
