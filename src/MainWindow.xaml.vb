@@ -613,7 +613,12 @@ Partial Public Class MainWindow
             End If
             ' File.WriteAllText writes UTF-8 without a byte order mark, which matches the meta
             ' charset in the document.
-            File.WriteAllText(sfd.FileName, html)
+            Try
+                File.WriteAllText(sfd.FileName, html)
+            Catch ex As Exception
+                LogUtils.Log(Strings.GetString("ErrorSavingHtml") & ex.ToString())
+                ShowNotification(Strings.GetString("ErrorSavingHtml") & ex.Message, 3000, True)
+            End Try
         End If
     End Sub
 
@@ -897,7 +902,7 @@ Partial Public Class MainWindow
     ' Pinch-Geste: Schriftgrößen im Viewer anpassen
     Private Sub HtmlPanelControl_ManipulationDelta(sender As Object, e As ManipulationDeltaEventArgs)
         Try
-            Dim scaleFactor As Double = e.DeltaManipulation.Scale.Length
+            Dim scaleFactor As Double = e.DeltaManipulation.Scale.X
             If scaleFactor > 1.0 Then
                 ' Half of the gesture's change is applied: a reading of 1.2 multiplies the scale
                 ' by 1.1, clamped to 1.8.
