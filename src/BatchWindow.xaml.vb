@@ -335,6 +335,7 @@ Partial Public Class BatchWindow
         Dim exportItem As New MenuItem With {.Header = Strings.GetString("BatchMenuExport")}
         With exportItem
             .Icon = New Image With {.Source = New BitmapImage(New Uri("pack://application:,,,/export.png")), .Width = 16, .Height = 16}
+            .IsEnabled = ExportBatchButton.IsEnabled
         End With
         AddHandler exportItem.Click, AddressOf ExportBatchButton_Click
 
@@ -875,7 +876,7 @@ Partial Public Class BatchWindow
         ElseIf e.KeyboardDevice.Modifiers.HasFlag(System.Windows.Input.ModifierKeys.Alt) AndAlso (e.Key = System.Windows.Input.Key.Left OrElse e.SystemKey = System.Windows.Input.Key.Left) Then
             Try
                 Dim xslCombo As ComboBox = TryCast(MyBase.FindName("XslComboBox"), ComboBox)
-                If xslCombo IsNot Nothing Then
+                If xslCombo IsNot Nothing AndAlso xslCombo.IsEnabled Then
                     Dim idx = xslCombo.SelectedIndex
                     If idx > 0 Then
                         xslCombo.SelectedIndex = idx - 1
@@ -891,7 +892,7 @@ Partial Public Class BatchWindow
         ElseIf e.KeyboardDevice.Modifiers.HasFlag(System.Windows.Input.ModifierKeys.Alt) AndAlso (e.Key = System.Windows.Input.Key.Right OrElse e.SystemKey = System.Windows.Input.Key.Right) Then
             Try
                 Dim xslCombo As ComboBox = TryCast(MyBase.FindName("XslComboBox"), ComboBox)
-                If xslCombo IsNot Nothing Then
+                If xslCombo IsNot Nothing AndAlso xslCombo.IsEnabled Then
                     Dim idx = xslCombo.SelectedIndex
                     If idx < xslCombo.Items.Count - 1 Then
                         xslCombo.SelectedIndex = idx + 1
