@@ -76,8 +76,8 @@ Public Module LogUtils
             Dim fi As New FileInfo(logFile)
             If fi.Length <= MaxLogBytes Then Return
             ' keep last MaxLogBytes bytes
-            Dim all As String = File.ReadAllText(logFile)
-            Dim keep As String = all.Substring(all.Length - MaxLogBytes)
+            Dim all As Byte() = File.ReadAllBytes(logFile)
+            Dim keep As String = System.Text.Encoding.UTF8.GetString(all, all.Length - MaxLogBytes, MaxLogBytes)
             ' Try to trim at line boundary
             Dim idx As Integer = keep.IndexOf(Environment.NewLine)
             If idx >= 0 Then
