@@ -802,14 +802,14 @@ Partial Public Class MainWindow
         End Try
         ' Erzwinge die Overwrite der XAML-Styles
         Try
-            Dim topBarInner = TryCast(Me.FindName("TopBar"), System.Windows.Controls.Border)
-            If topBarInner IsNot Nothing Then
+            Dim topBarBorder = TryCast(Me.FindName("TopBar"), System.Windows.Controls.Border)
+            If topBarBorder IsNot Nothing Then
                 ' The bars get a darker shade than the #222 content area.
-                topBarInner.Background = New SolidColorBrush(Color.FromRgb(20, 20, 20))
+                topBarBorder.Background = New SolidColorBrush(Color.FromRgb(20, 20, 20))
             End If
-            Dim bottomBarInner2 = TryCast(Me.FindName("BottomBar"), System.Windows.Controls.Border)
-            If bottomBarInner2 IsNot Nothing Then
-                bottomBarInner2.Background = New SolidColorBrush(Color.FromRgb(20, 20, 20))
+            Dim bottomBarBorder = TryCast(Me.FindName("BottomBar"), System.Windows.Controls.Border)
+            If bottomBarBorder IsNot Nothing Then
+                bottomBarBorder.Background = New SolidColorBrush(Color.FromRgb(20, 20, 20))
             End If
         Catch ex As Exception
             LogUtils.Log(String.Format(Strings.GetString("LogErrInContext"), "ApplyDarkTheme") & ex.ToString())
@@ -839,14 +839,14 @@ Partial Public Class MainWindow
         End Try
         ' Erzwinge die Overwrite der XAML-Styles
         Try
-            Dim topBarInner = TryCast(Me.FindName("TopBar"), System.Windows.Controls.Border)
-            If topBarInner IsNot Nothing Then
+            Dim topBarBorder = TryCast(Me.FindName("TopBar"), System.Windows.Controls.Border)
+            If topBarBorder IsNot Nothing Then
                 ' 240,240,240 is #F0F0F0, the bars' starting color in the XAML.
-                topBarInner.Background = New SolidColorBrush(Color.FromRgb(240, 240, 240))
+                topBarBorder.Background = New SolidColorBrush(Color.FromRgb(240, 240, 240))
             End If
-            Dim bottomBarInner2 = TryCast(Me.FindName("BottomBar"), System.Windows.Controls.Border)
-            If bottomBarInner2 IsNot Nothing Then
-                bottomBarInner2.Background = New SolidColorBrush(Color.FromRgb(240, 240, 240))
+            Dim bottomBarBorder = TryCast(Me.FindName("BottomBar"), System.Windows.Controls.Border)
+            If bottomBarBorder IsNot Nothing Then
+                bottomBarBorder.Background = New SolidColorBrush(Color.FromRgb(240, 240, 240))
             End If
         Catch ex As Exception
             LogUtils.Log(String.Format(Strings.GetString("LogErrInContext"), "ApplyLightTheme") & ex.ToString())

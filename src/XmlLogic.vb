@@ -72,7 +72,7 @@ Public Module XmlLogic
     ''' exists, the output is wrapped in a full document. Tag matching is case-sensitive.
     ''' </summary>
     Private Function InjectCss(html As String) As String
-        Dim cssName As String = vbCrLf &
+        Dim cssContent As String = vbCrLf &
             "        <style>" & vbCrLf &
             "            @page { size: A4 portrait; margin: 10mm; }" & vbCrLf &
             "            body { width: 100%; margin: 0 auto; padding: 0; }" & vbCrLf &
@@ -83,17 +83,17 @@ Public Module XmlLogic
             "        </style>"
 
         If html.Contains("</head>") Then
-            Return html.Replace("</head>", $"{cssName}</head>")
+            Return html.Replace("</head>", $"{cssContent}</head>")
         ElseIf html.Contains("<html") Then
             Dim htmlStart As Integer = html.IndexOf("<html")
             Dim insertIndex As Integer = html.IndexOf(">", htmlStart)
 
             If insertIndex >= 0 Then
-                Return html.Insert(insertIndex + 1, $"<head>{cssName}</head>")
+                Return html.Insert(insertIndex + 1, $"<head>{cssContent}</head>")
             End If
         End If
 
-        Return $"<html><head><meta charset='utf-8'>{cssName}</head><body>{html}</body></html>"
+        Return $"<html><head><meta charset='utf-8'>{cssContent}</head><body>{html}</body></html>"
     End Function
 
     Public Function ExtractAttachments(xmlFilePath As String) As List(Of AttachmentInfo)
