@@ -680,14 +680,11 @@ Partial Public Class BatchWindow
         ' Try to inline local images to "data:" blocks to avoid issues with local file paths.
         Dim embeddedHtml As String = EmbedLocalImagesAsDataUri(safeHtmlForPdf)
 
-        ' Always use Portrait and A4 for PDF
-        Dim lOrientation As PdfSharp.PageOrientation = PdfSharp.PageOrientation.Portrait
-        ' A4 portrait in points at 72 per inch: 210 x 297 mm is about 595 x 842.
-        Dim lDimensions As New PdfSharp.Drawing.XSize(595, 842)
-
+        ' Always use Portrait and A4 for PDF. A4 portrait in points at 72 per inch: 210 x 297 mm
+        ' is about 595 x 842.
         Dim config As New TheArtOfDev.HtmlRenderer.PdfSharp.PdfGenerateConfig With {
-            .PageOrientation = lOrientation,
-            .ManualPageSize = lDimensions,
+            .PageOrientation = PdfSharp.PageOrientation.Portrait,
+            .ManualPageSize = New PdfSharp.Drawing.XSize(595, 842),
             .MarginLeft = 15,
             .MarginRight = 15,
             .MarginTop = 15,

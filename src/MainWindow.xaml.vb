@@ -555,7 +555,7 @@ Partial Public Class MainWindow
     End Sub
 
     ' Hilfsfunktion: Liefert den aktuell ausgewählten XSL-Sheet-Inhalt oder Fallback auf den ersten
-    Private Function GetSelectedXsl() As Object
+    Private Function GetSelectedXsl() As String
         Try
             Dim idx As Integer = XslComboBox.SelectedIndex
             ' SelectedIndex is -1 when nothing is selected. Any index outside the array falls back
@@ -574,7 +574,7 @@ Partial Public Class MainWindow
         ' This also fires when the constructor and Alt+Left/Right set SelectedIndex. Each
         ' selection is saved right away.
         Try
-            Dim selectedXsl As Object = GetSelectedXsl()
+            Dim selectedXsl As String = GetSelectedXsl()
             ' Einstellungen speichern
             AppSettings.Default.SelectedXslSheet = selectedXsl
             AppSettings.Default.Save()
@@ -649,12 +649,6 @@ Partial Public Class MainWindow
             End Try
 
             Try
-                Try
-                    Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
-                Catch ex As Exception
-                    LogUtils.Log(String.Format(Strings.GetString("LogErrInContext"), "SavePdfDirect") & ex.ToString())
-                End Try
-
                 Dim html = originalHtmlContent
                 If Not String.IsNullOrEmpty(currentFilePath) AndAlso File.Exists(currentFilePath) Then
                     Dim dynamicAllHtml = BuildFinalHtmlFromXml(currentFilePath, isDarkTheme)
@@ -1136,12 +1130,6 @@ Partial Public Class MainWindow
             End Try
 
             Try
-                Try
-                    Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
-                Catch ex As Exception
-                    LogUtils.Log(String.Format(Strings.GetString("LogErrInContext"), "SavePdfDirect") & ex.ToString())
-                End Try
-
                 Try
                     Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
                 Catch ex As Exception
