@@ -16,7 +16,7 @@ Imports System.Windows.Input
 Partial Public Class MainWindow
     Inherits Window
     Public Shared ReadOnly OpenMenuCommand As New RoutedUICommand(Strings.GetString("CmdOpenMenu"), "OpenMenu", GetType(MainWindow))
-    ' --- fields (angepasst, neu) ---
+    ' --- fields ---
     Private Shared AppCfg As AppSettings = AppSettings.Default
     ''' <summary>
     ''' Empty means no document is open. Direct saves, reload, sibling navigation and XSL
@@ -161,7 +161,7 @@ Partial Public Class MainWindow
         Catch ex As Exception
             LogUtils.Log(String.Format(Strings.GetString("LogErrInContext"), "MainWindow") & ex.ToString())
         End Try
-        ' RELEVANT: Alle rekursiv angelegten Temp-Dateien löschen
+        ' Alle angelegten Temp-Dateien löschen
         TempUtils.CleanupTempOnStartup()
         ' --- Handle command-line args to auto-start batch when multiple XML files are supplied ---
         ' Build list of XML files passed as command line (typical Windows passes file paths as args)
@@ -221,7 +221,7 @@ Partial Public Class MainWindow
         End Try
         AddHandler Me.Loaded, AddressOf MainWindow_Loaded
     End Sub
-    ' --- Neue Hilfsfunktion ---
+    ' --- Hilfsfunktion ---
     Private Sub SetButtonText(btn As System.Windows.Controls.Button, key As String)
         Try
             If btn Is Nothing Then Return
@@ -243,7 +243,7 @@ Partial Public Class MainWindow
             LogUtils.Log(String.Format(Strings.GetString("LogErrInContext"), "SetButtonText") & ex.ToString())
         End Try
     End Sub
-    ' NEU: Hilfsfunktion für dynamisches Generieren des finalen HTML-Codes aus XML und Attachments
+    ' Hilfsfunktion für dynamisches Generieren des finalen HTML-Codes aus XML und Attachments
     Private Function BuildFinalHtmlFromXml(xmlPath As String, Optional useDarkForAttachments As Boolean = False) As String
         Try
             If String.IsNullOrEmpty(xmlPath) OrElse Not File.Exists(xmlPath) Then Return String.Empty
@@ -290,7 +290,7 @@ Partial Public Class MainWindow
             LogUtils.Log(String.Format(Strings.GetString("LogErrInContext"), "ApplyContextMenuTheme") & ex.ToString())
         End Try
     End Sub
-    ' RELEVANT: Hilfsfunktion für robustes Speichern mit Zeitstempel, falls Datei gesperrt oder schon existiert
+    ' Hilfsfunktion für robustes Speichern mit Zeitstempel, falls Datei gesperrt oder schon existiert
     Private Function GetUniquePathWithTimestamp(filePath As String) As String
         Try
             ' A path that does not exist yet is returned unchanged. If building the new name
@@ -309,7 +309,7 @@ Partial Public Class MainWindow
             Return filePath
         End Try
     End Function
-    ' NEU: Hilfsfunktion zum Statt-/Rausfiltern von Style-Bits für den Hellmodus
+    ' Hilfsfunktion zum Statt-/Rausfiltern von Style-Bits für den Hellmodus
     Private Function GetLightHtml(original As String) As String
         ' Entfernt oder filtert style-Attribute und <style>-Tags für den Hellmodus
         If String.IsNullOrEmpty(original) Then Return original
@@ -325,7 +325,7 @@ Partial Public Class MainWindow
             Return original
         End Try
     End Function
-    ' NEU: Hilfsfunktionen für HTML Cache, Setzen, Anhängen und Update (angepasst)
+    ' Hilfsfunktionen für HTML Cache, Setzen, Anhängen und Update
     Private Sub SetOriginalHtml(content As String)
         originalHtmlContent = content
         UpdateHtmlPanel()
@@ -490,7 +490,7 @@ Partial Public Class MainWindow
         UpdateHtmlPanel()
     End Sub
 
-    ' NEU: Batch-Button-Click: Öffnet BatchWindow
+    ' Batch-Button-Click: Öffnet BatchWindow
     Private Sub BatchButton_Click(sender As Object, e As RoutedEventArgs)
         Try
             ' Speichere aktuell ausgewähltes XSL-Sheet, damit BatchWindow es übernehmen kann
@@ -554,7 +554,7 @@ Partial Public Class MainWindow
         End Try
     End Sub
 
-    ' Hilfsfunktion: Liefert den aktuell ausgewählten XSL-Sheet-Inhalt oder Fallback auf den ersten
+    ' Hilfsfunktion: Liefert den aktuell ausgewählten XSL-Sheet-Namen oder Fallback auf den ersten
     Private Function GetSelectedXsl() As String
         Try
             Dim idx As Integer = XslComboBox.SelectedIndex
@@ -569,7 +569,7 @@ Partial Public Class MainWindow
         Return XmlLogic.XslSheets(0)
     End Function
 
-    ' Hauptobjekt anpassen: Beim Auswahlwechsel ProcessXML aufrufen, analog zu Batch, und Einstellung speichern
+    ' Beim Auswahlwechsel ProcessXML aufrufen, analog zu Batch, und Einstellung speichern
     Private Sub XslComboBox_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
         ' This also fires when the constructor and Alt+Left/Right set SelectedIndex. Each
         ' selection is saved right away.
@@ -622,7 +622,7 @@ Partial Public Class MainWindow
         End If
     End Sub
 
-    ' Neue Hilfsfunktion: Zeigt Dialog und speichert das aktuelle `originalHtmlContent` als PDF
+    ' Hilfsfunktion: Zeigt Dialog und speichert das aktuelle `originalHtmlContent` als PDF
     Private Sub SavePdfAs()
         Dim sfd As New SaveFileDialog With {.Filter = Strings.GetString("FilterPdf")}
         Dim defaultName = If(Not String.IsNullOrEmpty(s_CURRENT_FILE),
@@ -745,7 +745,7 @@ Partial Public Class MainWindow
             End If
         End If
     End Sub
-    ' Neue Theme-Toggle-Logik für ToggleButton
+    ' Theme-Toggle-Logik für ToggleButton
     Private Sub ThemeToggle_Toggled(sender As Object, e As RoutedEventArgs)
         ' Handles both Checked and Unchecked. Setting IsChecked in LoadTheme or on Ctrl+T also
         ' raises it, so apply and save run there a second time.
@@ -975,7 +975,7 @@ Partial Public Class MainWindow
                     e.Handled = True
                     Return
 
-                ' RELEVANT: Batch per Ctrl+B starten
+                ' Batch per Ctrl+B starten
                 Case Key.B
                     BatchButton_Click(Nothing, Nothing)
                     e.Handled = True
@@ -1006,7 +1006,7 @@ Partial Public Class MainWindow
                     e.Handled = True
                     Return
 
-                ' RELEVANT: Ctrl + + = Zoom in, Ctrl + - = Zoom out, Ctrl + 0 = Reset Zoom
+                ' Ctrl + + = Zoom in, Ctrl + - = Zoom out, Ctrl + 0 = Reset Zoom
                 Case Key.Add, Key.OemPlus
                     IncreaseFont()
                     e.Handled = True
@@ -1113,7 +1113,7 @@ Partial Public Class MainWindow
             LogUtils.Log(String.Format(Strings.GetString("LogErrInContext"), "ReloadCurrentFile") & ex.ToString())
         End Try
     End Sub
-    ' Neue Hilfsfunktionen für direktes Speichern ohne Dialog
+    ' Hilfsfunktionen für direktes Speichern ohne Dialog
     Private Sub SavePdfDirect()
         Try
             If String.IsNullOrEmpty(currentFilePath) Then
@@ -1506,7 +1506,7 @@ Partial Public Class MainWindow
                                             LogUtils.Log(String.Format(Strings.GetString("LogErrInContext"), "MenuButton_Click") & ex.ToString())
                                         End Try
                                     End Sub
-        ' Jetzt doch noch Update-Button als MenuItem
+        ' Update-Button als MenuItem
         Dim miUpdate As New MenuItem With {.Header = Strings.GetString("MenuCheckUpdate")}
         Try
             Dim iconUri As New Uri("pack://application:,,,/checkup.png")
@@ -1531,7 +1531,7 @@ Partial Public Class MainWindow
         AddHandler miTutorial.Click, Sub(s, ea)
                                          ShowTutorial(True)
                                      End Sub
-        ' --- Neues MenuItem "Reload Current Document" ---
+        ' MenuItem "Reload Current Document"
         Dim miReload As New MenuItem With {.Header = Strings.GetString("MenuReload")}
         AddHandler miReload.Click, Sub(s, ea) ReloadCurrentFile()
         miReload.Icon = New Image With {
